@@ -130,11 +130,11 @@ namespace Game
 
                 //  スプライト 
                 w.SpriteCreate(mstrSPR_BALL, strPath + mstrFILE_BALL,
-                    TransparentColor.MAGENTA);
+                    TransparentColor.Magenta);
                 w.SpriteCreate(mstrSPR_WALL, strPath + mstrFILE_WALL,
-                    TransparentColor.BLUE);
+                    TransparentColor.Blue);
                 w.SpriteCreate(mstrSPR_RACKET, strPath + mstrFILE_RACKET,
-                    TransparentColor.BLUE);
+                    TransparentColor.Blue);
                 w.SpriteCreate(mstrSPR_MESSAGE, 640, 480);
 
                 //  当たり判定ボール 
@@ -271,13 +271,13 @@ namespace Game
                 do
                 {
                     // 「DIK_SPACE」キーが押されたら初期化へ 
-                    if (w.KeyPush(KeyCodes.DIK_SPACE))
+                    if (w.KeyPush(KeyCodes.CodeSpace))
                     {
                         TitleReturn = TASK_ID.INITIALIZE;
                         flgLoop = false;
                     }
                     // 「DIK_ESCAPE」キーが押されるか、ウィンドウが閉じられたら終了 
-                    if (w.KeyPush(KeyCodes.DIK_ESCAPE) | w.WindowClosing)
+                    if (w.KeyPush(KeyCodes.CodeEscape) | w.WindowClosing)
                     {
                         TitleReturn = TASK_ID.CLEANUP;
                         flgLoop = false;
@@ -338,14 +338,14 @@ namespace Game
                     w.SpritePosition(mstrSPR_BALL, 2, mintBallX, mintBallY);
 
                     // 右ボタンが押されていたら、 
-                    if (w.KeyPush(KeyCodes.DIK_RIGHT))
+                    if (w.KeyPush(KeyCodes.CodeRight))
                     {
                         // ラケットを右に移動 
                         mintRacket += mintRACKET_SPEED;
 
                     }
                     // 左ボタンが押されていたら、 
-                    if (w.KeyPush(KeyCodes.DIK_LEFT))
+                    if (w.KeyPush(KeyCodes.CodeLeft))
                     {
                         // ラケットを左に移動 
                         mintRacket -= mintRACKET_SPEED;
@@ -460,7 +460,7 @@ namespace Game
 
                     }
                     // 「DIK_ESCAPE」キーが押されるか、ウィンドウが閉じられたら終了 
-                    if (w.KeyPush(KeyCodes.DIK_ESCAPE) | w.WindowClosing )
+                    if (w.KeyPush(KeyCodes.CodeEscape) | w.WindowClosing )
                     {
                         mainReturn = TASK_ID.CLEANUP;
                         flgLoop = false;
@@ -499,13 +499,13 @@ namespace Game
                 do
                 {
                     // 「DIK_Y」キーが押されたら初期化へ 
-                    if (w.KeyPush(KeyCodes.DIK_Y))
+                    if (w.KeyPush(KeyCodes.CodeY))
                     {
                         GameOverReturn = TASK_ID.INITIALIZE;
                         flgLoop = false;
                     }
                     // 「DIK_ESCAPE」キーまたは「DIK_N」キーが押されるか、ウィンドウが閉じられたら終了 
-                    if (w.KeyPush(KeyCodes.DIK_N) | w.KeyPush(KeyCodes.DIK_ESCAPE) | w.WindowClosing)
+                    if (w.KeyPush(KeyCodes.CodeN) | w.KeyPush(KeyCodes.CodeEscape) | w.WindowClosing)
                     {
                         GameOverReturn = TASK_ID.CLEANUP;
                         flgLoop = false;

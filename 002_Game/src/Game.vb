@@ -215,13 +215,13 @@ Module Game
 			flgLoop = True
 			Do Until (flgLoop = False)
 				'移行処理
-				If w.KeyPush(Wakaba.Helper.KeyCodes.Space) Then
+				If w.KeyPush(Wakaba.Helper.KeyCodes.CodeSpace) Then
 					Title = TASK_ID.INITIALIZE
 					flgLoop = False
 				End If
 
 				' This is checked after Space, so if both keys are pressed, quitting wins.
-				If (w.KeyPush(Wakaba.Helper.KeyCodes.Escape) = True) _
+				If (w.KeyPush(Wakaba.Helper.KeyCodes.CodeEscape) = True) _
 					Or (w.WindowClosing = True) Then
 					Title = TASK_ID.CLEANUP
 					flgLoop = False
@@ -269,10 +269,10 @@ Module Game
 				w.SpritePosition(mstrSPR_BALL, 2, mintBallX, mintBallY)
 
 				'ラケットを左右に移動する
-				If w.KeyPush(Wakaba.Helper.KeyCodes.Right) Then
+				If w.KeyPush(Wakaba.Helper.KeyCodes.CodeRight) Then
 					mintRacket += mintRACKET_SPEED
 				End If
-				If w.KeyPush(Wakaba.Helper.KeyCodes.Left) Then
+				If w.KeyPush(Wakaba.Helper.KeyCodes.CodeLeft) Then
 					mintRacket -= mintRACKET_SPEED
 				End If
 				w.SpritePosition(mstrSPR_RACKET, 1, mintRacket, 440 + 8)
@@ -378,7 +378,7 @@ Module Game
 				Next ' c
 
 				'何かキーが押されたか
-				If (w.KeyPush(Wakaba.Helper.KeyCodes.Escape) = True) _
+				If (w.KeyPush(Wakaba.Helper.KeyCodes.CodeEscape) = True) _
 					Or (w.WindowClosing = True) Then
 					' This check runs after the hit loop, so Escape or closing the window in the
 					' same frame overrides GAMEOVER.
@@ -415,14 +415,14 @@ Module Game
 			flgLoop = True
 			Do Until (flgLoop = False)
 
-				If w.KeyPush(Wakaba.Helper.KeyCodes.Y) Then
+				If w.KeyPush(Wakaba.Helper.KeyCodes.CodeY) Then
 					GameOver = TASK_ID.INITIALIZE
 					flgLoop = False
 				End If
 
 				' N is checked after Y, so quitting wins if both are pressed.
-				If (w.KeyPush(Wakaba.Helper.KeyCodes.N) = True) Or _
-					w.KeyPush(Wakaba.Helper.KeyCodes.Escape) Or _
+				If (w.KeyPush(Wakaba.Helper.KeyCodes.CodeN) = True) Or _
+					w.KeyPush(Wakaba.Helper.KeyCodes.CodeEscape) Or _
 					(w.WindowClosing = True) Then
 					GameOver = TASK_ID.CLEANUP
 					flgLoop = False

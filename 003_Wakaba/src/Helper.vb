@@ -189,7 +189,9 @@ Public Class Helper
 
     Public Sub ScreenChange(ByVal ScreenMode As ScreenMode)
         Try
+            If ScreenMode = ScreenMode.Full Then mobjWindow.ChangeFull()
             mobjGraphics.ScreenChange(ScreenMode)
+            If ScreenMode = ScreenMode.Window Then mobjWindow.ChangeWindow()
         Catch ex As Exception
             Debug.WriteLine(ex.Message + ex.StackTrace)
             Throw
@@ -1162,6 +1164,9 @@ Public Class Helper
         Green = 6
         Blue = 7
         None = 8
+        Magenta = 9
+        White = 10
+        Gray = 11
     End Enum
 
     Public Enum Volumes As Integer
