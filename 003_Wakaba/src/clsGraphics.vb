@@ -732,8 +732,11 @@ Friend Class clsGraphics
             '同じスプライト内のコピーでも崩れないよう、先に切り出す
             Using objPart As Bitmap = GetImage(strSrcSpriteName).Clone(New Rectangle(intSrcX, intSrcY, intWidth, intHeight), PixelFormat.Format32bppArgb), _
                 objGraphics As Graphics = Graphics.FromImage(objDest)
+                Dim objDestRect As New Rectangle(shtDestX, shtDestY, intWidth, intHeight)
+                '矩形の外を消さないよう切り抜いてから置き換える
+                objGraphics.SetClip(objDestRect)
                 objGraphics.CompositingMode = CompositingMode.SourceCopy
-                objGraphics.DrawImage(objPart, New Rectangle(shtDestX, shtDestY, intWidth, intHeight))
+                objGraphics.DrawImage(objPart, objDestRect)
             End Using
         Catch exp As Exception
             Debug.WriteLine(exp.Message & exp.StackTrace)

@@ -136,6 +136,22 @@ Public Class GraphicsTests
     End Sub
 
     <Fact>
+    Public Sub FillAndCopyReplaceOnlyTheirRectangle()
+        Using w As Helper = NewHelper()
+            Filled(w, "dest", 20, 20, Color.Red)
+            Filled(w, "src", 4, 4, Color.Lime)
+            w.SpriteFillColor("dest", 0, 0, 5, 5, Color.Blue)
+            w.SpriteCopy("dest", 10, 10, "src", 0, 0, 4, 4)
+            Dim objImage As Bitmap = w.SpriteLock("dest")
+            Assert.Equal(Color.Blue.ToArgb(), objImage.GetPixel(1, 1).ToArgb())
+            Assert.Equal(Color.Lime.ToArgb(), objImage.GetPixel(11, 11).ToArgb())
+            Assert.Equal(Color.Red.ToArgb(), objImage.GetPixel(7, 7).ToArgb())
+            Assert.Equal(Color.Red.ToArgb(), objImage.GetPixel(18, 18).ToArgb())
+            w.SpriteUnlock("dest", objImage)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub HitAreaMayLieOutsideTheImage()
         Using w As Helper = NewHelper()
             w.SpriteCreate("wall", 64, 48)
