@@ -57,9 +57,9 @@ Public Class AudioTests
     Public Sub MusicPlaysOutAtItsLengthUnlessLooped()
         Using w As New Helper
             w.MediaPlay(MidiFile(), False)
-            Threading.Thread.Sleep(450)
+            Threading.Thread.Sleep(350)
             Assert.True(w.MediaPlaying)
-            Threading.Thread.Sleep(300)
+            Threading.Thread.Sleep(400)
             Assert.False(w.MediaPlaying)
             w.MediaPlay(MidiFile(), True)
             Threading.Thread.Sleep(750)
