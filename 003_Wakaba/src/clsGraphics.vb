@@ -76,7 +76,7 @@ Friend Class clsGraphics
     ''' </summary>
     Private mobjImageDic As New Dictionary(Of String, Bitmap)
     ''' <summary>
-    ''' スプライトの反転表示 (スプライト名がキー)
+    ''' スプライトの反転表示 (スプライト名がキー、ないものは None)
     ''' </summary>
     Private mobjReverseDic As New Dictionary(Of String, Helper.Reverse)
     ''' <summary>
@@ -191,11 +191,9 @@ Friend Class clsGraphics
     Friend Sub ScreenRefresh(ByVal blnSync60fps As Boolean)
         Try
             Dim dblNow As Double = mobjClock.Elapsed.TotalMilliseconds
-            If blnSync60fps Then
-                '大きく遅れた場合は今からやり直す
-                If dblNow - mdblNextFrame > mdblFRAME_TIME * mintMAX_SKIP Then
-                    mdblNextFrame = dblNow
-                End If
+            '大きく遅れた場合は今からやり直す
+            If blnSync60fps AndAlso dblNow - mdblNextFrame > mdblFRAME_TIME * mintMAX_SKIP Then
+                mdblNextFrame = dblNow
             End If
             If blnSync60fps AndAlso dblNow > mdblNextFrame AndAlso mintSkipRun < mintMAX_SKIP Then
                 mintSkipFrame += 1
@@ -287,7 +285,9 @@ Friend Class clsGraphics
             objMatrix.Rotate(objInfo.Angle)
             objMatrix.Scale(objInfo.Scale, objInfo.Scale)
             objMatrix.Translate(-objInfo.RotationCenterX, -objInfo.RotationCenterY)
-            Select Case mobjReverseDic(objInfo.Name)
+            Dim objReverse As Helper.Reverse = Helper.Reverse.None
+            mobjReverseDic.TryGetValue(objInfo.Name, objReverse)
+            Select Case objReverse
                 Case Helper.Reverse.Horizon
                     objMatrix.Translate(objSource.Width, 0)
                     objMatrix.Scale(-1, 1)
@@ -393,7 +393,6 @@ Friend Class clsGraphics
             objInfo.RefWidth = intWidth
             objInfo.RefHeight = intHeight
             mobjSpriteDic.Add(strSpriteName, objInfo)
-            mobjReverseDic(strSpriteName) = Helper.Reverse.None
         Catch exp As Exception
             Debug.WriteLine(exp.Message & exp.StackTrace)
             Throw
@@ -441,30 +440,25 @@ Friend Class clsGraphics
         End Using
         Dim intRight As Integer = objImage.Width - 1
         Dim intBottom As Integer = objImage.Height - 1
+        Dim objColor As Color
         Select Case objTransparentColor
+            Case Helper.TransparentColor.None
+                '透過色なし
             Case Helper.TransparentColor.PictureTopLeft
-                objImage.MakeTransparent(objImage.GetPixel(0, 0))
+                objColor = objImage.GetPixel(0, 0)
             Case Helper.TransparentColor.PictureTopRight
-                objImage.MakeTransparent(objImage.GetPixel(intRight, 0))
+                objColor = objImage.GetPixel(intRight, 0)
             Case Helper.TransparentColor.PictureBottomLeft
-                objImage.MakeTransparent(objImage.GetPixel(0, intBottom))
+                objColor = objImage.GetPixel(0, intBottom)
             Case Helper.TransparentColor.PictureBottomRight
-                objImage.MakeTransparent(objImage.GetPixel(intRight, intBottom))
-            Case Helper.TransparentColor.Black
-                objImage.MakeTransparent(Color.Black)
-            Case Helper.TransparentColor.Red
-                objImage.MakeTransparent(Color.Red)
-            Case Helper.TransparentColor.Green
-                objImage.MakeTransparent(Color.Green)
-            Case Helper.TransparentColor.Blue
-                objImage.MakeTransparent(Color.Blue)
-            Case Helper.TransparentColor.Magenta
-                objImage.MakeTransparent(Color.Magenta)
-            Case Helper.TransparentColor.White
-                objImage.MakeTransparent(Color.White)
-            Case Helper.TransparentColor.Gray
-                objImage.MakeTransparent(Color.Gray)
+                objColor = objImage.GetPixel(intRight, intBottom)
+            Case Else
+                'Black、Red、Green、Blue、Magenta、White、Gray は同じ名前の色
+                objColor = Color.FromName(objTransparentColor.ToString())
         End Select
+        If objTransparentColor <> Helper.TransparentColor.None Then
+            objImage.MakeTransparent(objColor)
+        End If
         AddSprite(strSpriteName, objImage)
     End Sub
     ''' <summary>
@@ -477,7 +471,6 @@ Friend Class clsGraphics
         objInfo.Height = objImage.Height
         mobjSpriteDic.Add(strSpriteName, objInfo)
         mobjImageDic.Add(strSpriteName, objImage)
-        mobjReverseDic(strSpriteName) = Helper.Reverse.None
     End Sub
     ''' <summary>
     ''' スプライトの大きさが上限以内か調べます
