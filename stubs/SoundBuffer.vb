@@ -4,6 +4,7 @@
 ' サウンドバッファの代替品です。
 Imports System.IO
 Imports System.Media
+Imports System.Threading
 Imports NAudio.Wave
 
 ''' <summary>
@@ -23,6 +24,10 @@ Public Class SoundBuffer
     Private mlngLength As Long
     Private mobjClock As New Stopwatch
     Private mblnLooping As Boolean
+    ''' <summary>
+    ''' 鳴り終わりで SoundPlayer を止める時計 (音の出ない機械の Mono では、止めるまで回り続けます)
+    ''' </summary>
+    Private mobjPlayedOut As New Timer(Sub() mobjPlayer.Stop())
 
     ''' <summary>
     ''' 音量 (0 ～ 10000)
@@ -59,6 +64,7 @@ Public Class SoundBuffer
             mobjPlayer.Play()
         End If
         mobjClock.Restart()
+        mobjPlayedOut.Change(If(blnLooping, Timeout.Infinite, CLng(mlngLength * 1000 / mintByteRate)), Timeout.Infinite)
     End Sub
 
     ''' <summary>
@@ -87,6 +93,7 @@ Public Class SoundBuffer
     End Property
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        mobjPlayedOut.Dispose()
         mobjPlayer.Stop()
         mobjPlayer.Dispose()
     End Sub
