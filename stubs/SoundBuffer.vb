@@ -50,7 +50,8 @@ Public Class SoundBuffer
             mintByteRate = objReader.WaveFormat.AverageBytesPerSecond
             mlngLength = objReader.Length
         End Using
-        mobjPlayer = New SoundPlayer(New MemoryStream(objData.ToArray()))
+        objData.Position = 0
+        mobjPlayer = New SoundPlayer(objData)
     End Sub
 
     ''' <summary>
