@@ -108,6 +108,59 @@ Public Class GraphicsTests
     End Sub
 
     <Fact>
+    Public Sub RotationScaleReverseColorAndTransparentChangeTheLook()
+        Using w As Helper = NewHelper()
+            Filled(w, "bar", 20, 10, Color.Red)
+            w.SpriteFillColor("bar", 15, 0, 5, 10, Color.Blue)
+            w.SpritePosition("bar", 0, 100, 100)
+            w.SpriteShow("bar")
+            w.SpriteRotation("bar", 90, 10, 5)
+            Dim objScreen As Bitmap = Shot(w)
+            Assert.Equal(Color.Blue.ToArgb(), objScreen.GetPixel(110, 112).ToArgb())
+            Assert.Equal(Color.Red.ToArgb(), objScreen.GetPixel(110, 98).ToArgb())
+            Assert.Equal(Color.Black.ToArgb(), objScreen.GetPixel(117, 105).ToArgb())
+            w.SpriteRotation("bar", 0, 0, 0)
+            w.SpriteScale("bar", 2)
+            objScreen = Shot(w)
+            Assert.Equal(Color.Blue.ToArgb(), objScreen.GetPixel(135, 115).ToArgb())
+            Assert.Equal(Color.Red.ToArgb(), objScreen.GetPixel(125, 115).ToArgb())
+            w.SpriteScale("bar", 1)
+            w.SpriteReverse("bar", Helper.Reverse.Horizon)
+            objScreen = Shot(w)
+            Assert.Equal(Color.Blue.ToArgb(), objScreen.GetPixel(102, 105).ToArgb())
+            Assert.Equal(Color.Red.ToArgb(), objScreen.GetPixel(117, 105).ToArgb())
+            w.SpriteReverse("bar", Helper.Reverse.None)
+            Assert.Equal(Color.Blue.ToArgb(), Shot(w).GetPixel(117, 105).ToArgb())
+            w.SpriteColor("bar", Color.Yellow)
+            objScreen = Shot(w)
+            Assert.Equal(Color.Red.ToArgb(), objScreen.GetPixel(102, 105).ToArgb())
+            Assert.Equal(Color.Black.ToArgb(), objScreen.GetPixel(117, 105).ToArgb())
+            w.SpriteColor("bar", Color.White)
+            w.SpriteTransparent("bar", 128)
+            Dim objHalf As Color = Shot(w).GetPixel(102, 105)
+            Assert.InRange(CInt(objHalf.R), 120, 136)
+            Assert.Equal(0, objHalf.G + objHalf.B)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ScreenChangeSwitchesBetweenFullScreenAndWindow()
+        Using w As Helper = NewHelper()
+            Dim objForm As Form = w.WindowForm()
+            w.ScreenChange(Helper.ScreenMode.Full)
+            w.ScreenRefresh(False)
+            Assert.Equal(Screen.FromControl(objForm).Bounds, objForm.Bounds)
+            Assert.Equal(FormBorderStyle.None, objForm.FormBorderStyle)
+            Assert.False(objForm.ControlBox)
+            w.ScreenChange(Helper.ScreenMode.Window)
+            w.ScreenRefresh(False)
+            Assert.Equal(New Size(640, 480), objForm.ClientSize)
+            Assert.Equal(FormBorderStyle.FixedSingle, objForm.FormBorderStyle)
+            Assert.True(objForm.ControlBox)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FillWithTransparentColorClearsTheBoard()
         Using w As Helper = NewHelper()
             Filled(w, "wall", 640, 480, Color.Red)
