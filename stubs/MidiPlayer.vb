@@ -57,15 +57,6 @@ Public Class MidiPlayer
     End Function
 
     ''' <summary>
-    ''' 曲の長さ (秒)
-    ''' </summary>
-    Public ReadOnly Property Length As Double
-        Get
-            Return mdblLength
-        End Get
-    End Property
-
-    ''' <summary>
     ''' 現在の位置から再生します
     ''' </summary>
     Public Sub Play(ByVal blnLooping As Boolean)
