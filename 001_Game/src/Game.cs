@@ -101,9 +101,9 @@ namespace Game
             {
                 System.Windows.Forms.MessageBox.Show(ex.Message + ex.StackTrace);
             }
-            // Cleanup has already disposed w when the loop ends normally, so this is a second
-            // Dispose. If SystemInitialize failed before the constructor ran, w is null here.
-            w.Dispose();
+            // Cleanup has already disposed w when the loop ends normally, and a second Dispose
+            // does nothing. If SystemInitialize failed before the constructor ran, w is null here.
+            w?.Dispose();
         }
 
         // 
@@ -351,6 +351,8 @@ namespace Game
                         mintRacket -= mintRACKET_SPEED;
 
                     }
+                    // ラケットは左右の壁の間に留める 
+                    mintRacket = Math.Max(32, Math.Min(mintRacket, 608 - 80));
                     // ラケットの座標セット 
                     w.SpritePosition(mstrSPR_RACKET, 1, mintRacket, 448);
 

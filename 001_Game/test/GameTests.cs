@@ -55,7 +55,7 @@ public class GameTests
         }
     }
 
-    static readonly Color Board = Color.Blue, Wall = Color.FromArgb(200, 200, 170), GameOverText = Color.Red;
+    static readonly Color Board = Color.Blue, Wall = Color.FromArgb(200, 200, 170), GameOverText = Color.Red, Racket = Color.FromArgb(0, 100, 0);
 
     [Fact]
     public void PlaysThroughTitleGameOverRetryAndQuit()
@@ -76,6 +76,7 @@ public class GameTests
                     Xdotool("keydown Left");
                     WaitFor("game over", () => Count(GameOverText) > 2000);
                     Xdotool("keyup Left");
+                    Assert.True(Count(Racket) > 1000, "the racket left the field");
                     Assert.False(game.HasExited);
                     if (round == 0)
                     {

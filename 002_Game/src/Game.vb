@@ -275,6 +275,8 @@ Module Game
 				If w.KeyPush(Wakaba.Helper.KeyCodes.CodeLeft) Then
 					mintRacket -= mintRACKET_SPEED
 				End If
+				'ラケットは左右の壁の間に留める
+				mintRacket = Math.Max(32, Math.Min(mintRacket, 608 - 80))
 				w.SpritePosition(mstrSPR_RACKET, 1, mintRacket, 440 + 8)
 
 				'当たり判定のリストを取得して判定

@@ -39,7 +39,7 @@ Public Class GameTests
         Loop
     End Sub
 
-    Private Shared ReadOnly Board As Color = Color.Blue, Wall As Color = Color.FromArgb(200, 200, 170), GameOverText As Color = Color.Red
+    Private Shared ReadOnly Board As Color = Color.Blue, Wall As Color = Color.FromArgb(200, 200, 170), GameOverText As Color = Color.Red, Racket As Color = Color.FromArgb(0, 100, 0)
 
     <Fact>
     Public Sub PlaysThroughTitleGameOverRetryAndQuit()
@@ -56,6 +56,7 @@ Public Class GameTests
                     Xdotool("keydown Left")
                     WaitFor("game over", Function() Count(GameOverText) > 2000)
                     Xdotool("keyup Left")
+                    Assert.True(Count(Racket) > 1000, "the racket left the field")
                     Assert.False(objGame.HasExited)
                     If intRound = 0 Then
                         Press("y")
