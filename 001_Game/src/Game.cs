@@ -56,7 +56,7 @@ namespace Game
         // 
         // グローバル変数
         // 
-        static global::Wakaba.Helper w;
+        static Wakaba.Helper w;
 
         // 
         // メイン 
@@ -115,10 +115,10 @@ namespace Game
             try
             {
                 // ソフトウェアが起動しているパスを取得 
-                string strPath = global::System.Windows.Forms.Application.StartupPath;
+                string strPath = System.Windows.Forms.Application.StartupPath;
                 // The helper must be created before anything else, because every later step and
                 // every task goes through w.
-                w = new global::Wakaba.Helper();
+                w = new Wakaba.Helper();
                 //  コンピュータの初期化 
                 w.Initialize();
                 //  ウィンドウタイトル 
@@ -194,7 +194,7 @@ namespace Game
             try
             {
                 //  ソフトウェアが起動しているパスを取得 
-                string strPath = global::System.Windows.Forms.Application.StartupPath;
+                string strPath = System.Windows.Forms.Application.StartupPath;
 
                 // スコアを初期化 
                 mintScore = 0;
@@ -231,7 +231,7 @@ namespace Game
                 // The message sprite is drawn with the score caption and then hidden. Title and
                 // GameOver repaint it and show it again when they need it.
                 w.SpriteText(mstrSPR_MESSAGE, "スコア     ", 20, 200, "ＭＳ ゴシック", 60,
-                    global::System.Drawing.FontStyle.Bold, Brushes.Red);
+                    FontStyle.Bold, Brushes.Red);
                 w.SpriteHide(mstrSPR_MESSAGE);
 
 
@@ -261,11 +261,11 @@ namespace Game
             try
             {
                 // ゲームタイトル表示 
-                w.SpriteFillColor(mstrSPR_MESSAGE, global::System.Drawing.Color.Blue);
+                w.SpriteFillColor(mstrSPR_MESSAGE, Color.Blue);
                 w.SpriteText(mstrSPR_MESSAGE, "壁打ちテニス", 60, 160, "ＭＳ ゴシック", 60,
-                    global::System.Drawing.FontStyle.Bold, Brushes.White);
+                    FontStyle.Bold, Brushes.White);
                 w.SpriteText(mstrSPR_MESSAGE, "スペースキーを押してスタート", 120, 280, "ＭＳ ゴシック", 20,
-                    global::System.Drawing.FontStyle.Regular, Brushes.White);
+                    FontStyle.Regular, Brushes.White);
                 w.SpriteShow(mstrSPR_MESSAGE);
                 bool flgLoop = true;
                 do
@@ -491,11 +491,11 @@ namespace Game
             try
             {
                 // ゲームオーバー表示 
-                w.SpriteFillColor(mstrSPR_MESSAGE, global::System.Drawing.Color.FromArgb(0, 0, 0, 0));
+                w.SpriteFillColor(mstrSPR_MESSAGE, Color.FromArgb(0, 0, 0, 0));
                 w.SpriteText(mstrSPR_MESSAGE, "ゲームオーバー", 20, 160, "ＭＳ ゴシック", 60,
-                    global::System.Drawing.FontStyle.Bold, Brushes.Red);
+                    FontStyle.Bold, Brushes.Red);
                 w.SpriteText(mstrSPR_MESSAGE, $"スコア{mintScore}再挑戦しますか? [Y/N]", 100, 260, "ＭＳ ゴシック", 20,
-                    global::System.Drawing.FontStyle.Bold, Brushes.Blue);
+                    FontStyle.Bold, Brushes.Blue);
                 w.SpriteShow(mstrSPR_MESSAGE);
                 bool flgLoop = true;
                 do
