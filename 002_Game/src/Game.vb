@@ -143,11 +143,11 @@ Module Game
 	End Sub
 
 	Private Function GameInitialize() As Byte
-		Dim r As Random
-		Dim s As String
+		Dim objRandom As Random
+		Dim strPath As String
 		Try
 
-			s = Application.StartupPath
+			strPath = Application.StartupPath
 			'スコア
 			mintScore = 0
 			'壁に配置
@@ -159,12 +159,12 @@ Module Game
 			mintSpeed = 0
 			'ボールに配置
 			'ランダムに開始位置を決める
-			r = New Random
+			objRandom = New Random
 			' The upper bounds of Random.Next are exclusive. X stays in 32..575, so the 32-wide
 			' ball ends by 607, left of the right wall at 608. Y stays in 32..319, well above the
 			' paddle.
-			mintBallX = r.Next(32, 576)
-			mintBallY = r.Next(32, 320)
+			mintBallX = objRandom.Next(32, 576)
+			mintBallY = objRandom.Next(32, 320)
 			'左上へ進む
 			mbytCourse = mbytLEFT_UP
 
@@ -187,7 +187,7 @@ Module Game
 			w.SpriteHide(mstrSPR_MESSAGE)
 
 			'Music開始
-			w.MediaPlay(s + mstrFILE_MUSIC, True)
+			w.MediaPlay(strPath + mstrFILE_MUSIC, True)
 
 			GameInitialize = TASK_ID.MAIN
 
@@ -243,7 +243,7 @@ Module Game
 	''' </summary>
 	Private Function GameMain() As Byte
 		Dim flgLoop As Boolean
-		Dim c As Wakaba.Helper.HitName
+		Dim objHit As Wakaba.Helper.HitName
 		Try
 			flgLoop = True
 			Do Until (flgLoop = False)
@@ -280,12 +280,12 @@ Module Game
 				w.SpritePosition(mstrSPR_RACKET, 1, mintRacket, 440 + 8)
 
 				'当たり判定のリストを取得して判定
-				For Each c In w.SpriteHitList(mstrSPR_BALL)
+				For Each objHit In w.SpriteHitList(mstrSPR_BALL)
 
 					'微妙に重なっているかも知れません
 
 					'1)壁の左の当り判定の場合
-					If (c.AreaName = mstrHIT_WALL_LEFT) Then
+					If (objHit.AreaName = mstrHIT_WALL_LEFT) Then
 
 						'効果音ポンをこちらも鳴らす
 						w.SoundPlay(mstrSND_PON, False)
@@ -307,7 +307,7 @@ Module Game
 					End If
 
 					'2)壁の上の当り判定の場合
-					If (c.AreaName = mstrHIT_WALL_TOP) Then
+					If (objHit.AreaName = mstrHIT_WALL_TOP) Then
 
 						'効果音ポンを鳴らす
 						w.SoundPlay(mstrSND_PON, False)
@@ -327,7 +327,7 @@ Module Game
 					End If
 
 					'3)壁の右の当り判定の場合
-					If (c.AreaName = mstrHIT_WALL_RIGHT) Then
+					If (objHit.AreaName = mstrHIT_WALL_RIGHT) Then
 
 						'効果音ポンを鳴らす
 						w.SoundPlay(mstrSND_PON, False)
@@ -347,7 +347,7 @@ Module Game
 					End If
 
 					'4)ラケットに当たった場合
-					If (c.AreaName = mstrHIT_RACKET) Then
+					If (objHit.AreaName = mstrHIT_RACKET) Then
 
 						'効果音ポンを鳴らす
 						w.SoundPlay(mstrSND_PON, False)
@@ -370,14 +370,14 @@ Module Game
 					End If
 
 					'5)画面下の当り判定の場合
-					If (c.AreaName = mstrHIT_WALL_BOTTOM) Then
+					If (objHit.AreaName = mstrHIT_WALL_BOTTOM) Then
 						'あたったら、強制移行
 						GameMain = TASK_ID.GAMEOVER
 
 						'外に出る
 						flgLoop = False
 					End If
-				Next ' c
+				Next ' objHit
 
 				'何かキーが押されたか
 				If (w.KeyPush(Wakaba.Helper.KeyCodes.CodeEscape) = True) _
