@@ -8,7 +8,7 @@
 Public Class Helper
     Implements IDisposable
 
-#Region "Member Varrables"
+#Region "Member Variables"
     ''' <summary>
     ''' Stays Nothing until an Initialize overload runs. The four subsystem objects below exist from
     ''' the constructor onward.
@@ -109,7 +109,6 @@ Public Class Helper
     ''' same result as Initialize(640, 480, ScreenColor.High, SpriteSize.Max1024).
     ''' </summary>
     Public Sub Initialize()
-        Dim blnIsOK As Boolean = True
         'Form‚ðì¬
         Try
             ' All three overloads keep this order: the window object is set up on the new form
@@ -131,7 +130,6 @@ Public Class Helper
     ''' the same size.
     ''' </summary>
     Public Sub Initialize(ByVal Width As Integer, ByVal Height As Integer, ByVal ScreenColor As ScreenColor, ByVal SpriteSize As SpriteSize)
-        Dim blnIsOK As Boolean = True
         'Form‚ðì¬
         Try
             mobjForm = New Form
@@ -150,7 +148,6 @@ Public Class Helper
     ''' is computed here.
     ''' </summary>
     Public Sub Initialize(ByVal ScreenSize As ScreenSize, ByVal ScreenColor As ScreenColor, ByVal SpriteSize As SpriteSize)
-        Dim blnIsOK As Boolean = True
         'Form‚ðì¬
         Try
             mobjForm = New Form
@@ -869,7 +866,6 @@ Public Class Helper
     ''' methods do not use mobjInput, so they work before Initialize and after Dispose.
     ''' </summary>
     Public Sub MouseShow()
-        Dim blnIsOK As Boolean = True
         Try
             Cursor.Show()
         Catch ex As Exception
@@ -878,7 +874,6 @@ Public Class Helper
         End Try
     End Sub
     Public Sub MouseHide()
-        Dim blnIsOK As Boolean = True
         Try
             Cursor.Hide()
         Catch ex As Exception
