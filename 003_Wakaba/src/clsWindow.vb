@@ -71,10 +71,10 @@ Friend Class clsWindow
     ''' Form と画面サイズの両方を設定します
     ''' </summary>
     ''' <remarks>
-    ''' <paramref name="intX">,<paramref name="intY">で指定された値で <paramref name="objForm">オブジェクト</paramref> の大きさを変更し、Show メソッドを実行するだけです
+    ''' <paramref name="intWidth">,<paramref name="intHeight">で指定された値で <paramref name="objForm">オブジェクト</paramref> の大きさを変更し、Show メソッドを実行するだけです
     ''' </remarks>
     ''' <exception cref="System.Exception">Form オブジェクトの操作において問題が発生した場合に発生します</exception>
-    Friend Sub Initialize(ByRef objForm As Form, ByVal intX As Integer, ByVal intY As Integer)
+    Friend Sub Initialize(ByRef objForm As Form, ByVal intWidth As Integer, ByVal intHeight As Integer)
         Try
             ' Clearing the flag ensures that a newly attached form does not start with a close
             ' request left over from an earlier one.
@@ -82,7 +82,7 @@ Friend Class clsWindow
             Me.mobjForm = objForm
             ' ClientSize is the drawable area without the border and title bar. For example,
             ' 640 by 480 gives a 640 by 480 drawing surface and a larger outer window.
-            Me.mobjForm.ClientSize = New Size(intX, intY)
+            Me.mobjForm.ClientSize = New Size(intWidth, intHeight)
             ' SetForm must run before Show. StartPosition only takes effect when the form is
             ' first shown, so calling it on a form that is already visible does not re-centre
             ' it.
@@ -166,11 +166,11 @@ Friend Class clsWindow
     ''' <summary>
     ''' ウィンドウにアイコンを設定します
     ''' </summary>
-    ''' <param name="objStream">設定する <see cref="System.Drawing.Icon">Icon</see></param>
+    ''' <param name="objIcon">設定する <see cref="System.Drawing.Icon">Icon</see></param>
     ''' <exception cref="System.Exception">Form オブジェクトの操作において問題が発生した場合に発生します</exception>
-    Friend Sub WindowIcon(ByVal objStream As Icon)
+    Friend Sub WindowIcon(ByVal objIcon As Icon)
         Try
-            Me.mobjForm.Icon = objStream
+            Me.mobjForm.Icon = objIcon
         Catch exp As Exception
             Debug.WriteLine(exp.Message & exp.StackTrace)
             Throw
