@@ -37,7 +37,7 @@ Friend Class SpriteInfo
     ''' Starts as opaque white. The alpha stored here is never read back, because LapColor
     ''' replaces it with Transparent.
     ''' </summary>
-    Private mobjColor As Color = Color.FromArgb(CInt(mbytTransparent), 255, 255, 255)
+    Private mobjColor As Color = Color.FromArgb(mbytTransparent, 255, 255, 255)
     Private mblnIsReference As Boolean = False
     Private mstrRefName As String = String.Empty
     Private mintRefX As Integer = 0
@@ -170,12 +170,12 @@ Friend Class SpriteInfo
             ' The alpha always comes from Transparent at read time, so changing Transparent
             ' after setting the colour still applies. For example, Transparent 128 with stored
             ' RGB (200, 100, 50) returns ARGB (128, 200, 100, 50).
-            Return Color.FromArgb(CInt(mbytTransparent), mobjColor)
+            Return Color.FromArgb(mbytTransparent, mobjColor)
         End Get
         Set(ByVal value As Color)
             ' Only R, G and B of the value are kept and its alpha is discarded. Setting
             ' Color.FromArgb(0, 10, 20, 30) therefore does not hide the sprite.
-            mobjColor = Color.FromArgb(CInt(mbytTransparent), CInt(value.R), CInt(value.G), CInt(value.B))
+            mobjColor = Color.FromArgb(mbytTransparent, value.R, value.G, value.B)
         End Set
     End Property
 
@@ -236,8 +236,6 @@ Friend Class SpriteInfo
 #Region " IDisposable Support "
     Private Sub Cleanup()
     End Sub
-#End Region
-#Region "IDisposable Support"
     ''' <summary>
     ''' Cleanup runs at most once, and only when disposing is True. Any number of repeat calls
     ''' are harmless.
@@ -252,9 +250,7 @@ Friend Class SpriteInfo
         ' Cleanup.
         disposedValue = True
     End Sub
-#End Region
 
-#Region " IDisposable Support "
     Overloads Sub Dispose() Implements IDisposable.Dispose
         Dispose(True)
         System.GC.SuppressFinalize(Me)
