@@ -111,7 +111,7 @@ namespace Game
         // 
         static TASK_ID SystemInitialize()
         {
-            TASK_ID initializeReturn;
+            TASK_ID taskId;
             try
             {
                 // ソフトウェアが起動しているパスを取得 
@@ -158,17 +158,17 @@ namespace Game
 
 
                 // タイトル待ちへ移行 
-                initializeReturn = TASK_ID.TITLE;
+                taskId = TASK_ID.TITLE;
             }
             catch (Exception ex)
             {
                 System.Windows.Forms.MessageBox.Show(ex.Message + ex.StackTrace);
                 // Returning CLEANUP skips the title and game loop entirely, so the program goes
                 // straight to Cleanup when any resource fails to load.
-                initializeReturn = TASK_ID.CLEANUP;
+                taskId = TASK_ID.CLEANUP;
             }
 
-            return initializeReturn;
+            return taskId;
         }
         // 
         // クリーンアップ 
@@ -257,7 +257,7 @@ namespace Game
         // 
         static TASK_ID Title()
         {
-            TASK_ID TitleReturn = TASK_ID.CLEANUP;
+            TASK_ID taskId = TASK_ID.CLEANUP;
             try
             {
                 // ゲームタイトル表示 
@@ -273,13 +273,13 @@ namespace Game
                     // 「DIK_SPACE」キーが押されたら初期化へ 
                     if (w.KeyPush(KeyCodes.CodeSpace))
                     {
-                        TitleReturn = TASK_ID.INITIALIZE;
+                        taskId = TASK_ID.INITIALIZE;
                         flgLoop = false;
                     }
                     // 「DIK_ESCAPE」キーが押されるか、ウィンドウが閉じられたら終了 
                     if (w.KeyPush(KeyCodes.CodeEscape) | w.WindowClosing)
                     {
-                        TitleReturn = TASK_ID.CLEANUP;
+                        taskId = TASK_ID.CLEANUP;
                         flgLoop = false;
                     }
 
@@ -291,10 +291,10 @@ namespace Game
             catch (Exception ex)
             {
                 System.Windows.Forms.MessageBox.Show(ex.Message + ex.StackTrace);
-                TitleReturn = TASK_ID.CLEANUP;
+                taskId = TASK_ID.CLEANUP;
             }
 
-            return TitleReturn;
+            return taskId;
         } 
  
 
@@ -303,7 +303,7 @@ namespace Game
         // 
         static TASK_ID GameMain()
         {
-            TASK_ID mainReturn = TASK_ID.CLEANUP;
+            TASK_ID taskId = TASK_ID.CLEANUP;
             try
             {
                 bool flgLoop = true;
@@ -455,7 +455,7 @@ namespace Game
                         if (hit.AreaName == mstrHIT_WALL_BOTTOM)
                         {
 
-                            mainReturn = TASK_ID.GAMEOVER;
+                            taskId = TASK_ID.GAMEOVER;
                             flgLoop = false;
 
                         }
@@ -464,7 +464,7 @@ namespace Game
                     // 「DIK_ESCAPE」キーが押されるか、ウィンドウが閉じられたら終了 
                     if (w.KeyPush(KeyCodes.CodeEscape) | w.WindowClosing )
                     {
-                        mainReturn = TASK_ID.CLEANUP;
+                        taskId = TASK_ID.CLEANUP;
                         flgLoop = false;
                     }
                     //  描画 
@@ -475,9 +475,9 @@ namespace Game
             catch (Exception ex)
             {
                 System.Windows.Forms.MessageBox.Show(ex.Message + ex.StackTrace);
-                mainReturn = TASK_ID.CLEANUP;
+                taskId = TASK_ID.CLEANUP;
             }
-            return mainReturn;
+            return taskId;
 
         } 
 
@@ -487,7 +487,7 @@ namespace Game
         // 
         static TASK_ID GameOver()
         {
-            TASK_ID GameOverReturn = TASK_ID.CLEANUP;
+            TASK_ID taskId = TASK_ID.CLEANUP;
             try
             {
                 // ゲームオーバー表示 
@@ -503,13 +503,13 @@ namespace Game
                     // 「DIK_Y」キーが押されたら初期化へ 
                     if (w.KeyPush(KeyCodes.CodeY))
                     {
-                        GameOverReturn = TASK_ID.INITIALIZE;
+                        taskId = TASK_ID.INITIALIZE;
                         flgLoop = false;
                     }
                     // 「DIK_ESCAPE」キーまたは「DIK_N」キーが押されるか、ウィンドウが閉じられたら終了 
                     if (w.KeyPush(KeyCodes.CodeN) | w.KeyPush(KeyCodes.CodeEscape) | w.WindowClosing)
                     {
-                        GameOverReturn = TASK_ID.CLEANUP;
+                        taskId = TASK_ID.CLEANUP;
                         flgLoop = false;
                     }
 
@@ -521,10 +521,10 @@ namespace Game
             catch (Exception ex)
             {
                 System.Windows.Forms.MessageBox.Show(ex.Message + ex.StackTrace);
-                GameOverReturn = TASK_ID.CLEANUP;
+                taskId = TASK_ID.CLEANUP;
             }
 
-            return GameOverReturn;
+            return taskId;
         } 
 
     }
