@@ -821,12 +821,13 @@ Friend Class clsGraphics
     Friend Function SpriteHitGet(ByVal strSpriteName As String) As List(Of Helper.HitName)
         Try
             Dim objInfo As SpriteInfo = GetSprite(strSpriteName)
+            Dim objRectList As List(Of Rectangle) = objInfo.HitAreaDic.Values.Select(Function(a) AreaRect(objInfo, a)).ToList()
             Dim objHitList As New List(Of Helper.HitName)
             For Each objOther As SpriteInfo In mobjSpriteDic.Values
                 If objOther.IsShow AndAlso Not objOther Is objInfo Then
                     For Each objOtherArea As SpriteInfo.HitAreaStruct In objOther.HitAreaDic.Values
                         Dim objOtherRect As Rectangle = AreaRect(objOther, objOtherArea)
-                        If objInfo.HitAreaDic.Values.Any(Function(a) AreaRect(objInfo, a).IntersectsWith(objOtherRect)) Then
+                        If objRectList.Any(Function(r) r.IntersectsWith(objOtherRect)) Then
                             Dim objHit As New Helper.HitName
                             objHit.SpriteName = objOther.Name
                             objHit.AreaName = objOtherArea.strAreaName
